@@ -846,7 +846,7 @@ Namespace DB
 
             If ErrorLogFlag Then
                 Try
-                    Using sw As New IO.StreamWriter(ErrorLogName, True, ShiftJisEncoding)
+                    Using sw As New System.IO.StreamWriter(ErrorLogName, True, ShiftJisEncoding)
                         sw.WriteLine(msg)
                     End Using
                 Catch
