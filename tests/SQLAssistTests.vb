@@ -44,6 +44,7 @@ Public Class SQLAssistTests
             Assert.Equal("one", db.DLookup("name", "t", "id = 1"))
         End Using
         Assert.Throws(Of SQLAssistException)(Function() New SQLAssist("Data Source=127.0.0.1,1;Connect Timeout=1"))
+        Assert.Throws(Of SQLAssistException)(Function() New SQLAssist("not a connection string"))
     End Sub
 
     <Fact>
@@ -74,6 +75,8 @@ Public Class SQLAssistTests
             db.ExecuteNonQuery("UPDATE t SET name = @name WHERE id = @id", Args("@name", "uno", "@id", 1))
             db.ExecuteNonQuery("INSERT INTO t VALUES (3, 'kept')", True)
             db.Commit()
+            db.ExecuteNonQuery("INSERT INTO t VALUES (6, 'rolled back after a commit')", True)
+            db.RollBack()
         End Using
         Using db As New SQLAssist()
             db.ExecuteNonQuery("INSERT INTO t VALUES (4, 'rolled back')", True)
@@ -155,12 +158,14 @@ Public Class SQLAssistTests
     <Fact>
     Public Sub KillConnectionEndsTheOtherSessionsOnACatalog()
         Dim victim = Open("victim")
+        victim.ExecuteNonQuery("INSERT INTO t VALUES (3, 'lost')", True)
         Using bystander = Open("bystander")
             Using cn As New SqlConnection(SQLAssist.ConnectionString)
                 cn.Open()
                 SQLAssist.KillConnection(cn, "victim")
             End Using
             Assert.Throws(Of SQLAssistException)(Sub() victim.ExecuteNonQuery("DELETE FROM t"))
+            Assert.Throws(Of SQLAssistException)(Sub() victim.Commit())
             Dim second = Open("victim2")
             bystander.KillConnection("victim2")
             Assert.Throws(Of SQLAssistException)(Sub() second.ExecuteNonQuery("DELETE FROM t"))

@@ -245,7 +245,7 @@ Namespace DB
             End Get
             Set(ByVal value As String)
                 _errorMessage = _errorPlace & value & vbNewLine _
-                                & _command.CommandText
+                                & _command?.CommandText
             End Set
         End Property
 
@@ -414,10 +414,11 @@ Namespace DB
         Public Sub ExecuteNonQuery(Optional ByVal transactionable As Boolean = False)
             Try
                 CloseDataReader()
-                If transactionable = True AndAlso _isTran = False Then
+                If transactionable = True AndAlso (_isTran = False OrElse _isCommitOrRollback = True) Then
                     _transaction = _connection.BeginTransaction
                     _command.Transaction = _transaction
                     _isTran = True
+                    _isCommitOrRollback = False
                 End If
                 _command.ExecuteNonQuery()
             Catch ex As Exception
@@ -500,6 +501,7 @@ Namespace DB
                 _isCommitOrRollback = True
             Catch exp1 As InvalidOperationException
                 ' exp1はRollbackされたもの
+                ErrorFunction(exp1)
             Catch exp As Exception
                 RollBack()
                 ErrorFunction(exp)

@@ -124,7 +124,7 @@ Public Class Log
 
             Dim msg As String = ex.Message
             ' The stack trace follows the message with no separator.
-            msg += ex.StackTrace.Replace(vbCr, "").Replace(vbLf, vbTab)
+            msg += If(ex.StackTrace, "").Replace(vbCr, "").Replace(vbLf, vbTab)
             Dim str As String = Now.ToString("yyyy/MM/dd HH:mm:ss") & ":" & String.Join(":", footprints.ToArray()) & ":" & msg
 
             Using sw As New StreamWriter(FileName, True, Encoding)

@@ -78,7 +78,7 @@ Public Class IniStream
             Throw New LoadIniException("存在しないINIファイルです。")
         End If
 
-        ' Errors while reading are swallowed, and entries parsed before the failure stay loaded.
+        ' Errors while reading raise LoadIniException, and entries parsed before the failure stay loaded.
         Try
             Using sr As New StreamReader(_filename, System.Text.Encoding.GetEncoding("Shift-JIS"))
                 Dim line As String = ""   '行データ
@@ -126,7 +126,7 @@ Public Class IniStream
             End Using
         Catch ex As Exception
             '読み込みに失敗
-
+            Throw New LoadIniException(ex.Message)
         End Try
     End Sub
     ''' <summary>
