@@ -176,9 +176,9 @@ Namespace DB
                 "AND name=@catalog;"
             ' 現在のコネクションで開いている他のプロセスをリストアップし、削除する。
             Using dt As New DataTable
-                Using sigma1 As New SqlCommand(selectQuery, cn)
-                    sigma1.Parameters.AddWithValue("@catalog", If(catalog, ""))
-                    Using da As New SqlDataAdapter(sigma1)
+                Using selectCommand As New SqlCommand(selectQuery, cn)
+                    selectCommand.Parameters.AddWithValue("@catalog", If(catalog, ""))
+                    Using da As New SqlDataAdapter(selectCommand)
                         da.Fill(dt)
                     End Using
                 End Using
@@ -186,8 +186,8 @@ Namespace DB
                     'kill文の作成
                     Dim killquery As String = _
                         "KILL " & dt.Rows(i).Item(0).ToString
-                    Using sigma As New SqlCommand(killquery, cn)
-                        Using da As New SqlDataAdapter(sigma)
+                    Using killCommand As New SqlCommand(killquery, cn)
+                        Using da As New SqlDataAdapter(killCommand)
                             Using dt2 As New DataTable
                                 da.Fill(dt2)
                             End Using
@@ -211,9 +211,9 @@ Namespace DB
                 "AND name=@catalog;"
             ' 現在のコネクションで開いている他のプロセスをリストアップし、削除する。
             Using dt As New DataTable
-                Using sigma1 As New SqlCommand(selectQuery, _connection)
-                    sigma1.Parameters.AddWithValue("@catalog", If(catalog, ""))
-                    Using da As New SqlDataAdapter(sigma1)
+                Using selectCommand As New SqlCommand(selectQuery, _connection)
+                    selectCommand.Parameters.AddWithValue("@catalog", If(catalog, ""))
+                    Using da As New SqlDataAdapter(selectCommand)
                         da.Fill(dt)
                     End Using
                 End Using
@@ -221,8 +221,8 @@ Namespace DB
                     'kill文の作成
                     Dim killquery As String = _
                         "KILL " & dt.Rows(i).Item(0).ToString
-                    Using sigma As New SqlCommand(killquery, _connection)
-                        Using da As New SqlDataAdapter(sigma)
+                    Using killCommand As New SqlCommand(killquery, _connection)
+                        Using da As New SqlDataAdapter(killCommand)
                             Using dt2 As New DataTable
                                 da.Fill(dt2)
                             End Using
