@@ -83,7 +83,7 @@ Public Class IniStream
             Using sr As New StreamReader(_filename, System.Text.Encoding.GetEncoding("Shift-JIS"))
                 Dim line As String = ""   '行データ
                 Dim section As String = ""  'セクション名
-                Dim pat1 As String = "^\[.*\]$"
+                Dim sectionPattern As String = "^\[.*\]$"
 
                 While sr.EndOfStream = False
                     ' Each line is trimmed before any test, so indented comments and headers are
@@ -95,7 +95,7 @@ Public Class IniStream
                     If line.IndexOf(";") = 0 Then Continue While
 
                     'セクション判定
-                    If Regex.IsMatch(line, pat1) Then
+                    If Regex.IsMatch(line, sectionPattern) Then
                         ' The lazy match stops at the first "]", so "[a]b]" gives section "a".
                         section = GetSandwichedString(line, "[", "]")
                         If section.Trim = "" Then
