@@ -608,10 +608,9 @@ Namespace DB
         ''' <value></value>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public ReadOnly Property [HasRows]() As Boolean
+        Public ReadOnly Property HasRows() As Boolean
             Get
-                Dim stt As Boolean = _dataReader.HasRows
-                Return stt
+                Return _dataReader.HasRows
             End Get
         End Property
 
@@ -621,8 +620,7 @@ Namespace DB
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Function Read() As Boolean
-            Dim stt As Boolean = _dataReader.Read
-            Return stt
+            Return _dataReader.Read
         End Function
 
 
@@ -977,8 +975,7 @@ Namespace DB
         ''' <remarks></remarks>
         Private Function ExecuteScalar() As Object
             CloseDataReader()
-            Dim ret As Object = _command.ExecuteScalar
-            Return ret
+            Return _command.ExecuteScalar
         End Function
         ''' <summary>
         ''' 後処理

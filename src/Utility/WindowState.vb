@@ -39,9 +39,7 @@ Namespace Utility
                 ' mixes stored and default values.
                 Dim x As Integer = inis.GetValueToInteger(sectionName, WINDOW_X, def_x)
                 Dim y As Integer = inis.GetValueToInteger(sectionName, WINDOW_Y, def_y)
-                Dim point As Point = New Point(x, y)
-
-                Return point
+                Return New Point(x, y)
             End Get
         End Property
 
@@ -57,9 +55,7 @@ Namespace Utility
                 Dim width As Integer = inis.GetValueToInteger(sectionName, WINDOW_WIDTH, def_width)
                 Dim height As Integer = inis.GetValueToInteger(sectionName, WINDOW_HEIGHT, def_height)
                 ' The size is returned as a Point whose X holds the width and Y the height.
-                Dim point As Point = New Point(width, height)
-
-                Return point
+                Return New Point(width, height)
             End Get
         End Property
 
